@@ -84,10 +84,46 @@ Public Class SeedTCP
 
 
     ''' <summary>
+    ''' Makes the queues, connects within msTimeout, then starts the sending and response threads.
+    ''' </summary>
+    Public Function Connect(ByVal Host As String, ByVal Port As Integer, ByVal msTimeout As Integer) As Integer
+        HostAddress = Host
+        HostPort = Port
+
+        'Create the command ring and the response queue shared with the response thread
+        QueueLock = New Object
+        ReDim CommandQueue.Command(CmdQueueLen - 1)
+        For i = 0 To CmdQueueLen - 1
+            CommandQueue.Command(i) = New cmd(CmdLen)
+        Next
+        CommandQueue.rIdx = 0
+        CommandQueue.wIdx = 0
+        CommandQueue.NrPendingCommands = 0
+        ResponseQueue = Queue.Synchronized(New Queue)
+
+        'Connect as a reconnection does, waiting up to msTimeout
+        Dim Result As Integer = Reconnect(msTimeout)
+        If Result <> CONNECTION_SUCCESS Then Return Result
+
+        'Start the threads responsible for sending commands and raising responses
+        cmdThreadCancelRequest = False
+        cmdResThreadCancelRequest = False
+        cmdThread = New Thread(AddressOf CommandManager)
+        cmdResThread = New Thread(AddressOf CommandResponseManager)
+        cmdThread.Start()
+        cmdResThread.Start()
+
+        Return CONNECTION_SUCCESS
+
+    End Function
+
+
+    ''' <summary>
     ''' Polls every 50 ms. Since the check is &gt; 3000, it gives up on the 61st poll, about 3050 ms
     ''' in. An exception returns CONNECTION_FAILED and leaves Connected as it was.
+    ''' Connect passes its own msTimeout; a broken link takes RECONNECTION_TIMEOUT_MS.
     ''' </summary>
-    Private Function Reconnect() As Integer
+    Private Function Reconnect(Optional ByVal msTimeout As Integer = RECONNECTION_TIMEOUT_MS) As Integer
         Dim wTimeMs As Integer
 
         wTimeMs = 0
@@ -108,7 +144,7 @@ Public Class SeedTCP
             While Not Client.Connected
                 Thread.Sleep(50)
                 wTimeMs += 50
-                If wTimeMs > RECONNECTION_TIMEOUT_MS Then
+                If wTimeMs > msTimeout Then
                     Client.Close()
                     Connected = False
                     Return CONNECTION_TIMEOUT
