@@ -120,7 +120,7 @@ Public Class SeedTCP
 
     ''' <summary>
     ''' Polls every 50 ms. Since the check is &gt; 3000, it gives up on the 61st poll, about 3050 ms
-    ''' in. An exception returns CONNECTION_FAILED and leaves Connected as it was.
+    ''' in. An exception returns CONNECTION_FAILED with Connected False.
     ''' Connect passes its own msTimeout; a broken link takes RECONNECTION_TIMEOUT_MS.
     ''' </summary>
     Private Function Reconnect(Optional ByVal msTimeout As Integer = RECONNECTION_TIMEOUT_MS) As Integer
@@ -156,6 +156,7 @@ Public Class SeedTCP
             Connected = True
 
         Catch e As Exception
+            Connected = False
             Return CONNECTION_FAILED
         End Try
 
@@ -293,7 +294,11 @@ Public Class SeedTCP
                     Stream.WriteTimeout = CommandQueue.Command(CommandQueue.rIdx).msTimeout
                     Stream.ReadTimeout = CommandQueue.Command(CommandQueue.rIdx).msTimeout
                     Stream.Write(CommandQueue.Command(CommandQueue.rIdx).Data, 0, CmdLen)
-                    Stream.Read(CommandQueue.Command(CommandQueue.rIdx).Data, 0, CmdLen)
+                    ' Read the whole answer aside, so a link that breaks midway leaves the command
+                    ' intact to be sent again; a closed link throws and goes through Reconnect.
+                    Dim Resp(CmdLen - 1) As Byte
+                    Stream.ReadExactly(Resp, 0, CmdLen)
+                    Array.Copy(Resp, CommandQueue.Command(CommandQueue.rIdx).Data, CmdLen)
                 Catch ex As Exception
                     ' rIdx is not advanced, so the same command is sent again on the new link.
                     If Reconnect() = CONNECTION_SUCCESS Then

@@ -28,6 +28,13 @@ Imports System.Runtime.InteropServices
         If CommandQueueLength <= 0 Then Return INIT_FAILED
 
 
+        'Close the connections of an earlier Init before they are dropped
+        If Not IsNothing(Connx) Then
+            For Each Conn In Connx
+                Conn.Disconnect()
+            Next
+        End If
+
         'Initialize connection array
         ReDim Connx(MaxNrConnections - 1)
 

@@ -133,6 +133,32 @@ Public Class MSeedTCPTests
     End Sub
 
     <Fact>
+    Public Sub AnswerInSegmentsIsReadWholeAndACutOneIsSentAgain()
+        Dim L = Listen()
+        Dim Peer As New Thread(Sub()
+                                   Dim First = L.AcceptTcpClient()
+                                   Dim Link = First.GetStream()
+                                   Link.Read(New Byte(Len - 1) {}, 0, Len)
+                                   Link.Write(Cmd("AB"), 0, 2)
+                                   Thread.Sleep(100)
+                                   Link.Write(Cmd("CD"), 0, 2)
+                                   Link.Read(New Byte(Len - 1) {}, 0, Len)
+                                   Link.Write(Cmd("EF"), 0, 2)
+                                   First.Close()
+                                   DeviceStub.Serve(L)
+                               End Sub) With {.IsBackground = True}
+        Peer.Start()
+        Connect(0, L)
+
+        Dim Buf = Cmd("abcd")
+        Assert.Equal(0, Seed.SendCommand(0, Buf, 1000, True, False))
+        Assert.Equal("ABCD", Encoding.ASCII.GetString(Buf))
+        Buf = Cmd("efgh")
+        Assert.Equal(0, Seed.SendCommand(0, Buf, 1000, True, False))
+        Assert.Equal("EFGH", Encoding.ASCII.GetString(Buf))
+    End Sub
+
+    <Fact>
     Public Sub SilentPeerThatStopsListeningEndsInTimeout()
         Dim L = Listen()
         Connect(0, L)
