@@ -59,6 +59,15 @@ Public Class MSeedTCPTests
         Return Encoding.ASCII.GetBytes(Command)
     End Function
 
+    ''' <summary>
+    ''' Sends Command blocking on connection 0 and checks that it returns 0 with Answer in the buffer.
+    ''' </summary>
+    Private Sub AssertBlockingAnswer(ByVal Command As String, ByVal Answer As String, Optional ByVal IgnoreResponse As Boolean = False)
+        Dim Buf = Cmd(Command)
+        Assert.Equal(0, Seed.SendCommand(0, Buf, 1000, True, IgnoreResponse))
+        Assert.Equal(Answer, Encoding.ASCII.GetString(Buf))
+    End Sub
+
     <Fact>
     Public Sub InitMakesSlotsAndRefusesBadSizes()
         Assert.Equal(1, Seed.Init(-1, 4, 3))
@@ -84,13 +93,9 @@ Public Class MSeedTCPTests
     <Fact>
     Public Sub BlockingSendPutsAnswerInBufferUnlessIgnored()
         Connect(0, StartDevice())
-        Dim Buf = Cmd("ab1c")
-        Assert.Equal(0, Seed.SendCommand(0, Buf, 1000, True, False))
-        Assert.Equal("AB1C", Encoding.ASCII.GetString(Buf))
+        AssertBlockingAnswer("ab1c", "AB1C")
 
-        Buf = Cmd("de2f")
-        Assert.Equal(0, Seed.SendCommand(0, Buf, 1000, True, True))
-        Assert.Equal("de2f", Encoding.ASCII.GetString(Buf))
+        AssertBlockingAnswer("de2f", "de2f", True)
     End Sub
 
     <Fact>
@@ -126,9 +131,7 @@ Public Class MSeedTCPTests
         Peer.Start()
         Connect(0, L)
 
-        Dim Buf = Cmd("abcd")
-        Assert.Equal(0, Seed.SendCommand(0, Buf, 1000, True, False))
-        Assert.Equal("ABCD", Encoding.ASCII.GetString(Buf))
+        AssertBlockingAnswer("abcd", "ABCD")
         Assert.True(Seed.IsConnected(0))
     End Sub
 
@@ -150,12 +153,8 @@ Public Class MSeedTCPTests
         Peer.Start()
         Connect(0, L)
 
-        Dim Buf = Cmd("abcd")
-        Assert.Equal(0, Seed.SendCommand(0, Buf, 1000, True, False))
-        Assert.Equal("ABCD", Encoding.ASCII.GetString(Buf))
-        Buf = Cmd("efgh")
-        Assert.Equal(0, Seed.SendCommand(0, Buf, 1000, True, False))
-        Assert.Equal("EFGH", Encoding.ASCII.GetString(Buf))
+        AssertBlockingAnswer("abcd", "ABCD")
+        AssertBlockingAnswer("efgh", "EFGH")
     End Sub
 
     <Fact>
