@@ -198,7 +198,7 @@ Public Class SeedTCP
     Public Function SendCommand(ByRef cmdBuf() As Byte, ByVal msTimeout As Integer, ByVal Blocking As Boolean, ByVal IgnoreResponse As Boolean) As Integer
         Dim qIdx As Integer
         Dim retValue As Integer
-        retValue = 0
+        retValue = COMMAND_SUCCESS
 
         'Obtain mutex for exclusive access to command queue
         SyncLock QueueLock
