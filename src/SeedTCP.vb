@@ -119,9 +119,9 @@ Public Class SeedTCP
 
 
     ''' <summary>
-    ''' Polls every 50 ms. Since the check is &gt; 3000, it gives up on the 61st poll, about 3050 ms
-    ''' in. An exception returns CONNECTION_FAILED with Connected False.
-    ''' Connect passes its own msTimeout; a broken link takes RECONNECTION_TIMEOUT_MS.
+    ''' Polls every 50 ms and gives up on the first poll past msTimeout. Connect passes its own
+    ''' msTimeout; a broken link takes RECONNECTION_TIMEOUT_MS. An exception returns
+    ''' CONNECTION_FAILED with Connected False.
     ''' </summary>
     Private Function Reconnect(Optional ByVal msTimeout As Integer = RECONNECTION_TIMEOUT_MS) As Integer
         Dim wTimeMs As Integer
